@@ -2,15 +2,6 @@ Partial Public Class FenvalixComClass
 
 #Region "Declaración de constantes de funciones"
 
-    ''' <summary>
-    ''' INVALID_FUNCTION is returned by the methods that send no command to the device.
-    ''' </summary>
-    Private Const INVALID_FUNCTION As UInteger = &HFFFE&        '= -2
-    ''' <summary>
-    ''' UNKNOWN_ERROR is returned from the catch blocks and when a required response field is
-    ''' missing.
-    ''' </summary>
-    Private Const UNKNOWN_ERROR As UInteger = &HFFFF&           '= -1
 
 #End Region
 

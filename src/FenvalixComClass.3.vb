@@ -3,11 +3,6 @@ Option Explicit On
 
 Partial Public Class FenvalixComClass
 
-    ''' <summary>
-    ''' This status is returned for any exception caught in these methods, so callers never see the
-    ''' exception itself.
-    ''' </summary>
-    Private Const UNKNOWN_ERROR As UInt32 = &HFFFF
 
     ''' <summary>
     ''' Opens a fiscal document of type sTipo after asking the printer for its model with "!". It

@@ -9,11 +9,6 @@ Imports System.Runtime
 
 Partial Public Class FenvalixComClass
 
-    ''' <summary>
-    ''' Returned by every method here when an exception is caught. This includes parse failures on
-    ''' input strings and on printer replies.
-    ''' </summary>
-    Private Const UNKNOWN_ERROR As UInt32 = &HFFFF
 
     ''' <summary>
     ''' Prints one sale item, splitting its description into lines of iCW characters. Returns 0 on

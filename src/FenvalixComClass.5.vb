@@ -6,11 +6,6 @@ Imports System.Net.Mail
 
 Partial Public Class FenvalixComClass
 
-    ''' <summary>
-    ''' Returned whenever an exception is caught. 65535 also fits the UInt16 results of PagoCF,
-    ''' PagoDivisaCF and EstablecerTasaDivisa.
-    ''' </summary>
-    Private Const UNKNOWN_ERROR As UInt32 = 65535
 
     Public Function DescuentoCF(ByVal sDescripcion As String, ByVal sMontoE As String, sMontoG As String, sMontoR As String, sMontoA As String, Optional ByVal sMontoP As String = "") As UInt32
         ' Leading zeros are stripped and then padded back, so "0050" and "50" both become

@@ -2,11 +2,6 @@ Imports System.Runtime.InteropServices.ComTypes
 
 Partial Public Class FenvalixComClass
 
-    ''' <summary>
-    ''' The value fits in UShort, so it survives the return from ObtenerReporteMf. Any exception
-    ''' while sending or parsing, including a Nothing closing number, ends up as this code.
-    ''' </summary>
-    Const UNKNOWN_ERROR As UInt32 = &HFFFF
 
 #Region "Declaracion de la estructura de retorno"
 

@@ -6,10 +6,6 @@ Imports System.Security.Cryptography
 
 Partial Public Class FenvalixComClass
 #Region "Variable global"
-    ''' <summary>
-    ''' 0xFFFF is the largest UInt16 value, so it fits the UInt16 return type of every command.
-    ''' </summary>
-    Private Const UNKNOWN_ERROR As UInteger = &HFFFFUI
 
 #Region "Campos Entrada"
     'Retorno de cada función 
