@@ -1,7 +1,5 @@
 Imports Xunit
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 Public Class PuertoTests
 
     <Theory>
