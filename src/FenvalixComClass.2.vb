@@ -344,7 +344,7 @@ Partial Public Class FenvalixComClass
         Dim szValor As Byte()
         ReDim szValor(16)
         Dim ibytes As Integer = 0
-        Dim sOutString As String = ""
+        Dim sOutString As String = Space(Len(sTexto))
 
         ' The substituted text is only used when sTexto is non-empty. An empty text takes the
         ' placeholder path below.
@@ -474,7 +474,7 @@ Partial Public Class FenvalixComClass
         Dim szValor As Byte()
         ReDim szValor(16)
         Dim ibytes As Integer = 0
-        Dim sOutString As String = ""
+        Dim sOutString As String = Space(Len(sTexto))
 
         CharSubstitution(sTexto, sOutString)
 
@@ -564,9 +564,8 @@ Partial Public Class FenvalixComClass
             If uiResult = 0 Then
                 'Texto de la línea como string ASCII
                 GetResponseField(szValor, ibytes, 1)
-                ' Tail text is stored in the same structure as header text, so reading a header
-                ' line afterwards overwrites it.
-                pRetornoObtenerLineasEncabezado.sLinea = Trim(System.Text.Encoding.ASCII.GetString(szValor).Trim(Char.MinValue))
+                ' Tail text is stored apart from header text, in pRetornoObtenerLineasCola.
+                pRetornoObtenerLineasCola.sLinea = Trim(System.Text.Encoding.ASCII.GetString(szValor).Trim(Char.MinValue))
             End If
         Catch ex As Exception
             uiResult = UNKNOWN_ERROR

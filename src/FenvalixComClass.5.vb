@@ -572,6 +572,9 @@ Partial Public Class FenvalixComClass
             strOption = Chr(pszString(0)) & Chr(pszString(1)) & Chr(pszString(2))
         ElseIf m_bCodigoBarra Then
             strOption = Chr(pszString(0)) & Chr(pszString(1)) & Chr(pszString(2)) & Chr(pszString(3)) & Chr(pszString(4)) & Chr(pszString(5)) & Chr(pszString(6))
+        Else
+            ' With no style, only "V" and ESC precede the text.
+            strOption = Chr(pszString(0)) & Chr(pszString(1))
         End If
         strOption = strOption & lineaComen
         lRes = AddMessageField(strOption, Len(strOption))

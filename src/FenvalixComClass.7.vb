@@ -566,6 +566,7 @@ Partial Public Class FenvalixComClass
                     sProtocol = sReturn
 
                     'Resto de la url
+                    ReDim szField(512)
                     GetResponseField(szField, lFieldLength, 2)
 
                     sReturn = System.Text.Encoding.ASCII.GetString(szField).Trim(vbNullChar)
@@ -573,6 +574,7 @@ Partial Public Class FenvalixComClass
                         sRestoUrl = sReturn
 
                         'Puerto
+                        ReDim szField(512)
                         GetResponseField(szField, lFieldLength, 3)
 
                         sReturn = System.Text.Encoding.ASCII.GetString(szField).Trim(vbNullChar)
@@ -732,15 +734,15 @@ Partial Public Class FenvalixComClass
                     sProtocol = "http://" & Left(sUrl, iIndic)
                     sUrl = sUrl.Remove(0, iIndic + 1)
 
-                    ' A backslash must follow the port. Without one IndexOf gives -1 and Left
+                    ' A path ("/") must follow the port. Without one IndexOf gives -1 and Left
                     ' throws, so the call returns UNKNOWN_ERROR and nothing is sent.
-                    iIndic = sUrl.IndexOf("\")
+                    iIndic = sUrl.IndexOf("/")
                     sPort = Left(sUrl, iIndic)
                     sUrl = sUrl.Remove(0, iIndic)
                 Else
-                    ' A backslash must follow the host. Without one, Left throws and the call
+                    ' A path ("/") must follow the host. Without one, Left throws and the call
                     ' returns UNKNOWN_ERROR before anything is sent.
-                    iIndic = sUrl.IndexOf("\")
+                    iIndic = sUrl.IndexOf("/")
                     sProtocol = "http://" & Left(sUrl, iIndic)
                     sUrl = sUrl.Remove(0, iIndic)
                 End If

@@ -179,6 +179,24 @@ EntryPoint:="Fletcher16")> _
         End Get
     End Property
 
+    Public ReadOnly Property RetornoObtenerLineasEncabezado() As stRetornoObtenerLineas
+        Get
+            RetornoObtenerLineasEncabezado = pRetornoObtenerLineasEncabezado
+        End Get
+    End Property
+
+    Public ReadOnly Property RetornoObtenerLineasCola() As stRetornoObtenerLineas
+        Get
+            RetornoObtenerLineasCola = pRetornoObtenerLineasCola
+        End Get
+    End Property
+
+    Public ReadOnly Property RetornoObtenerInfoSD() As stRetornoObtenerInfoSD
+        Get
+            RetornoObtenerInfoSD = pRetornoObtenerInfoSD
+        End Get
+    End Property
+
     Public ReadOnly Property RetornoAbrirFactura() As stRetornoAbrirFactura
         Get
             RetornoAbrirFactura = pRetornoAbrirFactura
