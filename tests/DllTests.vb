@@ -23,23 +23,17 @@ Public Class DllTests
         Assert.Equal(0UI, fiscal.AbrirPuerto("COM1"))
         Assert.Equal(0UI, fiscal.CerrarPuerto())
         Assert.Equal(&H2001UI, fiscal.AbrirPuerto("COM7"))
-        Environment.SetEnvironmentVariable("FENVALIX3FPI_PORT", "7")
-        Try
-            Assert.Equal(0UI, fiscal.AbrirPuerto("com7"))
-        Finally
-            Environment.SetEnvironmentVariable("FENVALIX3FPI_PORT", Nothing)
-        End Try
+        Impresora.ConAjuste("FENVALIX3FPI_PORT", "7", Sub() Assert.Equal(0UI, fiscal.AbrirPuerto("com7")))
     End Sub
 
     <Fact>
     Public Sub ComandosDeCodigoAltoYTextoConAcentos_LleganEnPaginaDeCodigos1252()
         Dim fiscal = Impresora.Abrir()
-        Dim traza = Impresora.Trazar(Sub()
-                                         Assert.Equal(0UI, fiscal.SubtotalT("100"))
-                                         Assert.Equal(0UI, fiscal.TextoNoFiscal("Señor Ñandú"))
-                                     End Sub)
-        Assert.Equal("> <STX><xC4>T000000000100<ETX>", traza(0))
-        Assert.Equal("> <STX>VSe<xF1>or <xD1>and<xFA><ETX>", traza(2))
+        Dim enviados = Impresora.Enviados(Sub()
+                                              Assert.Equal(0UI, fiscal.SubtotalT("100"))
+                                              Assert.Equal(0UI, fiscal.TextoNoFiscal("Señor Ñandú"))
+                                          End Sub)
+        Assert.Equal({"<xC4>T000000000100", "VSe<xF1>or <xD1>and<xFA>"}, enviados)
     End Sub
 
     <Fact>
