@@ -538,7 +538,7 @@ static uint32_t command(const unsigned char *m, size_t n, char *reply)
         add(reply, "V1.00");
         return 0;
     case '!':
-        add(reply, "058\x1c" "01\x1c" "0F\x1c" "FENVALIX\x1c%s\x1c" "40\x1c" "2000\x1c" "1000\x1c"
+        add(reply, "058\x1c" "01\x1c" "05\x1c" "FENVALIX\x1c%s\x1c" "40\x1c" "2000\x1c" "1000\x1c"
                    "1990\x1c" "990", setting("FENVALIX3FPI_MODEL", "FENVALIX-300FP"));
         return 0;
     case '"':

@@ -27,7 +27,7 @@ Public Class EstadoTests
     End Sub
 
     <Fact>
-    Public Sub Firmware_VersionYCaracteristicas_CampoQueNoSeLeeQuedaEnCero()
+    Public Sub Firmware_VersionYCaracteristicas()
         Dim fiscal = Impresora.Abrir()
         Assert.Equal(0UI, fiscal.ObtenerVersionFirmware())
         Assert.Equal("V1.00", fiscal.RetornoVersionFirmware.sVersionFw)
@@ -35,7 +35,7 @@ Public Class EstadoTests
         With fiscal.RetornoObtenerCaracteristicasFirmware
             Assert.Equal("FENVALIX-300FP", .sModelo)
             Assert.Equal(1US, .usVersionFwH)
-            Assert.Equal(0US, .usVersionFwL) ' the printer sends "0F", which does not parse
+            Assert.Equal(5US, .usVersionFwL)
             Assert.Equal(40US, .usIdMecanismo)
             Assert.Equal("990", .sCapacidadRestanteMa)
         End With
