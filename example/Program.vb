@@ -23,7 +23,9 @@ Module Program
         lResult = fiscal.ObtenerEstado()
         Paso("ObtenerEstado", lResult, "status " & fiscal.RetornoObtenerEstado.sStatus & ", fiscal " & fiscal.RetornoObtenerEstado.sStatusFiscal)
 
-        Paso("ConfigurarLineasEncabezado", fiscal.ConfigurarLineasEncabezado(1, "GARTARIO C.A."), "line 1: GARTARIO C.A.")
+        Paso("ConfigurarLineasEncabezado", fiscal.ConfigurarLineasEncabezado(1, "GARTARIO C.A."))
+        lResult = fiscal.ObtenerLineasEncabezado(1)
+        Paso("ObtenerLineasEncabezado", lResult, "line 1: " & fiscal.RetornoObtenerLineasEncabezado.sLinea)
 
         lResult = fiscal.AbrirCF("Cliente de Ejemplo", "V12345678", "1", "", "", "", "")
         Paso("AbrirCF", lResult, "invoice " & fiscal.RetornoAbrirFactura.uiNumeroFactura & ", last cancelled " & fiscal.RetornoAbrirFactura.uiUltNumeroCancelado)
