@@ -182,7 +182,7 @@ SalidaFuncionError:
         Dim lError As UInt32 = 0
         Dim sDescAux2 As String
         Dim sPrecio2 As String
-        Dim sTotalItem As Long = 0
+        Dim sTotalItem As Decimal = 0
         Dim sDescAux3 As String = ""
         Dim sPrecio3 As String = ""
 
@@ -234,9 +234,8 @@ SalidaFuncionError:
                 sCantidad = Convert.ToString(CDec(sCantidad))
                 sPrecio = Convert.ToString(CDec(sPrecio))
 
-                ' sTotalItem is a Long, so this assignment already rounds the decimal product to a
-                ' whole number. The Math.Round on the next line then acts on a value with no
-                ' fraction.
+                ' sTotalItem is a Decimal, so the product keeps its fraction until the Math.Round on
+                ' the next line rounds it half away from zero, as Item does.
                 sTotalItem = (CDec(sCantidad) / 1000) * CDec(sPrecio)
                 sTotalItem = CLng(Math.Round(sTotalItem, 0, MidpointRounding.AwayFromZero))
 
@@ -330,7 +329,7 @@ SalidaFuncionError:
         Dim lError As UInt32 = 0
         Dim sDescAux2 As String
         Dim sPrecio2 As String
-        Dim sTotalItem As Long = 0
+        Dim sTotalItem As Decimal = 0
         Dim sDescAux3 As String = ""
         Dim sPrecio3 As String = ""
 

@@ -64,6 +64,8 @@ Public Class DocumentoTests
     <Theory>
     <InlineData(False, "1500", "40", "[1Desc1,500xBs0,40        00000000601")>
     <InlineData(True, "1500", "40", "R1Desc1,500xBs0,40        00000000601")>
+    <InlineData(False, "2500", "1", "[1Desc2,500xBs0,01        00000000031")>
+    <InlineData(True, "2500", "1", "R1Desc2,500xBs0,01        00000000031")>
     <InlineData(False, "1000", "10000000000", "`1Desc1,000xBs100000000,000100000000001")>
     <InlineData(True, "1000", "10000000000", "I1Desc1,000xBs100000000,000100000000001")>
     Public Sub ItemDescEItemDev_EnvianSuTramaYElSubtotalBaja(bDevolucion As Boolean, sCantidad As String, sPrecio As String, sTrama As String)
