@@ -170,6 +170,7 @@ Partial Public Class FenvalixComClass
                 Loop While status = 2
 
                 status = GetLastCommError()
+                If status <> 0 Then Return status
                 If status = 0 Then
                     GetResponseField(pszField, lAnswerField, 1)
                     Dim stR As String = System.Text.Encoding.ASCII.GetString(pszField)
@@ -399,9 +400,9 @@ Partial Public Class FenvalixComClass
             Loop While status = 2
 
             status = GetLastCommError()
+            ' A refused open is returned as is, and no header lines are sent.
+            If status <> 0 Then Return status
             If status = 0 Then
-                ' The open reply is parsed only on success. The header lines below are sent either
-                ' way, and their status replaces the one from the open.
                 GetResponseField(pszField, lAnswerField, 1)
                 Dim stR As String = System.Text.Encoding.ASCII.GetString(pszField)
                 sRespuesta = stR.Trim(Char.MinValue)

@@ -35,6 +35,9 @@ Public Class DocumentoTests
         Dim fiscal = Impresora.Abrir()
         Dim enviados = Impresora.Enviados(Sub() Assert.Equal(0UI, fiscal.AbrirCF2("Cliente", "V123", "1", "", "", "", "")))
         Assert.Equal({"L&1", "VRazon Social: Cliente", "VCI/Rif: V123"}, enviados)
+        Assert.Equal({"L&1"}, Impresora.Enviados(Sub() Assert.Equal(RECHAZADO, fiscal.AbrirCF2("Otro", "V9", "1", "", "", "", ""))))
+        Impresora.ConAjuste("FENVALIX3FPI_MODEL", "OTRO-100",
+            Sub() Assert.Equal(RECHAZADO, fiscal.AbrirCF("Otro", "V9", "1", "", "", "", "")))
     End Sub
 
     <Theory>
