@@ -183,13 +183,13 @@ Partial Public Class FenvalixComClass
                 End If
 
                 ' This is the number of "V" lines for the name, counting the 14-character "Razon
-                ' Social: " prefix. For example, a 30-character name with iCw 40 gives 44 \ 40 + 1
-                ' = 2 lines: prefix plus 26 characters, then the last 4 characters.
+                ' Social: " prefix. For example, a 30-character name with iCw 40 gives
+                ' (44 - 1) \ 40 + 1 = 2 lines: prefix plus 26 characters, then the last 4 characters.
                 Dim nlineasRif As Integer = 14 + sRazonSocial.Length
                 If nlineasRif = iCw Then
                     nlineasRif = 1
                 Else
-                    nlineasRif = nlineasRif \ iCw
+                    nlineasRif = (nlineasRif - 1) \ iCw
                     nlineasRif = nlineasRif + 1
                 End If
                 Dim i As Integer
@@ -417,7 +417,7 @@ Partial Public Class FenvalixComClass
             If nlineasRif = iCw Then
                 nlineasRif = 1
             Else
-                nlineasRif = nlineasRif \ iCw
+                nlineasRif = (nlineasRif - 1) \ iCw
                 nlineasRif = nlineasRif + 1
             End If
             Dim i As Integer
