@@ -566,9 +566,9 @@ Partial Public Class FenvalixComClass
         Call NewMessage()
         Dim strOption As String
         Dim lRes As UInt32
-        ' When any style flag is set, only the three style bytes are sent, even if m_bCodigoBarra
-        ' is also true.
-        If (m_bNegrita Or m_bDobleAlto Or m_bDobleAncho Or m_bSubrayado Or m_bReducido) Then
+        ' When any style flag is set, only the three style bytes are sent, unless m_bCodigoBarra
+        ' is also true: then the barcode bytes are sent, as in ObtenerTextoNoFiscalEnriquecido.
+        If (m_bNegrita Or m_bDobleAlto Or m_bDobleAncho Or m_bSubrayado Or m_bReducido) And Not m_bCodigoBarra Then
             strOption = Chr(pszString(0)) & Chr(pszString(1)) & Chr(pszString(2))
         ElseIf m_bCodigoBarra Then
             strOption = Chr(pszString(0)) & Chr(pszString(1)) & Chr(pszString(2)) & Chr(pszString(3)) & Chr(pszString(4)) & Chr(pszString(5)) & Chr(pszString(6))
