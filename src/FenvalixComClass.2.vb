@@ -253,7 +253,7 @@ Partial Public Class FenvalixComClass
         Dim uiResult As UInteger
         Dim State As UInteger
         Dim szValor As Byte()
-        ' This gives 513 bytes, while each clear below covers the first 256.
+        ' This gives 513 bytes, and each clear below covers them all.
         ReDim szValor(512)
         Dim ibytes As Integer = 0
         Try
@@ -276,21 +276,21 @@ Partial Public Class FenvalixComClass
                 If ibytes > 0 Then
                     pRetornoObtenerDatosFiscalizacion.sRazonSocialContribuyente = Trim(System.Text.Encoding.ASCII.GetString(szValor).Trim(Char.MinValue))
                 End If
-                Array.Clear(szValor, 0, &H100)
+                Array.Clear(szValor, 0, szValor.Length)
 
                 'Direccion fiscal
                 GetResponseField(szValor, ibytes, 2)
                 If ibytes > 0 Then
                     pRetornoObtenerDatosFiscalizacion.sDireccionFiscalContribuyente = Trim(System.Text.Encoding.ASCII.GetString(szValor).Trim(Char.MinValue))
                 End If
-                Array.Clear(szValor, 0, &H100)
+                Array.Clear(szValor, 0, szValor.Length)
 
                 'Rif
                 GetResponseField(szValor, ibytes, 3)
                 If ibytes > 0 Then
                     pRetornoObtenerDatosFiscalizacion.sRifContribuyente = Trim(System.Text.Encoding.ASCII.GetString(szValor).Trim(Char.MinValue))
                 End If
-                Array.Clear(szValor, 0, &H100)
+                Array.Clear(szValor, 0, szValor.Length)
 
                 'Tasa1
                 GetResponseField(szValor, ibytes, 4)
@@ -303,7 +303,7 @@ Partial Public Class FenvalixComClass
                         pRetornoObtenerDatosFiscalizacion.usTasa1 = 0
                     End Try
                 End If
-                Array.Clear(szValor, 0, &H100)
+                Array.Clear(szValor, 0, szValor.Length)
 
                 'Tasa2
                 GetResponseField(szValor, ibytes, 5)
@@ -314,7 +314,7 @@ Partial Public Class FenvalixComClass
                         pRetornoObtenerDatosFiscalizacion.usTasa2 = 0
                     End Try
                 End If
-                Array.Clear(szValor, 0, &H100)
+                Array.Clear(szValor, 0, szValor.Length)
                 'Tasa3
                 GetResponseField(szValor, ibytes, 6)
                 If ibytes > 0 Then
