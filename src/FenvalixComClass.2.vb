@@ -389,7 +389,7 @@ Partial Public Class FenvalixComClass
                 ' An empty text becomes ";;;" padded with spaces to the width read above. For a
                 ' width of 40 that is ";;;" plus 37 spaces, 40 characters in all. If the width
                 ' query failed, usAnchoLinea is still 0, Space(-3) throws, and the catch returns
-                ' 1.
+                ' UNKNOWN_ERROR.
                 AddMessageField(";;;" & Space(usAnchoLinea - 3), usAnchoLinea)
             Else
                 AddMessageField(sOutString, sOutString.Length)
@@ -408,9 +408,9 @@ Partial Public Class FenvalixComClass
             ' Retornamos el estado de la comunicacion
             uiResult = GetLastCommError()
         Catch ex As Exception
-            ' An exception here returns 1, not UNKNOWN_ERROR as the other methods do. That
-            ' includes a failed width conversion and the Space(-3) case.
-            uiResult = 1
+            ' An exception here returns UNKNOWN_ERROR, as in the other methods. That includes a
+            ' failed width conversion and the Space(-3) case.
+            uiResult = UNKNOWN_ERROR
         End Try
         Return uiResult
     End Function
@@ -528,7 +528,7 @@ Partial Public Class FenvalixComClass
             ' Retornamos el estado de la comunicacion
             uiResult = GetLastCommError()
         Catch ex As Exception
-            uiResult = 1
+            uiResult = UNKNOWN_ERROR
         End Try
         Return uiResult
     End Function
