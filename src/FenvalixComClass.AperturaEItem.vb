@@ -53,10 +53,10 @@ Partial Public Class FenvalixComClass
             status = SendSerialMessage()
             If status <> 0 Then Return status
             Do
-                ' The reply is only read once the state leaves 2. GetLastCommError then gives the
-                ' outcome of the exchange.
+                ' The reply is only read once the state leaves PORT_IDLE. GetLastCommError then
+                ' gives the outcome of the exchange.
                 status = GetCommunicationState()
-            Loop While status = 2
+            Loop While status = PORT_IDLE
 
             ' If the model query fails, nombreModeloImpresora stays empty and the generic path
             ' below is used.
@@ -132,7 +132,7 @@ Partial Public Class FenvalixComClass
                 If status <> 0 Then Return status
                 Do
                     status = GetCommunicationState()
-                Loop While status = 2
+                Loop While status = PORT_IDLE
 
                 status = GetLastCommError()
                 If status <> 0 Then
@@ -167,7 +167,7 @@ Partial Public Class FenvalixComClass
                 If status <> 0 Then Return status
                 Do
                     status = GetCommunicationState()
-                Loop While status = 2
+                Loop While status = PORT_IDLE
 
                 status = GetLastCommError()
                 If status <> 0 Then Return status
@@ -222,7 +222,7 @@ Partial Public Class FenvalixComClass
                     If status <> 0 Then Exit For
                     Do
                         status = GetCommunicationState()
-                    Loop While status = 2
+                    Loop While status = PORT_IDLE
 
                     status = GetLastCommError()
                     If status <> 0 Then Exit For
@@ -241,7 +241,7 @@ Partial Public Class FenvalixComClass
                     If status <> 0 Then Return status
                     Do
                         status = GetCommunicationState()
-                    Loop While status = 2
+                    Loop While status = PORT_IDLE
 
                     status = GetLastCommError()
                     ' For type 2, each further line is sent only if the previous one succeeded.
@@ -258,7 +258,7 @@ Partial Public Class FenvalixComClass
                             If status <> 0 Then Return status
                             Do
                                 status = GetCommunicationState()
-                            Loop While status = 2
+                            Loop While status = PORT_IDLE
 
                             status = GetLastCommError()
                             If status = 0 Then
@@ -271,7 +271,7 @@ Partial Public Class FenvalixComClass
                                 If status <> 0 Then Return status
                                 Do
                                     status = GetCommunicationState()
-                                Loop While status = 2
+                                Loop While status = PORT_IDLE
 
                                 status = GetLastCommError()
                                 If status = 0 Then
@@ -284,7 +284,7 @@ Partial Public Class FenvalixComClass
                                     If status <> 0 Then Return status
                                     Do
                                         status = GetCommunicationState()
-                                    Loop While status = 2
+                                    Loop While status = PORT_IDLE
 
                                     status = GetLastCommError()
                                     If status = 0 Then
@@ -297,7 +297,7 @@ Partial Public Class FenvalixComClass
                                         If status <> 0 Then Return status
                                         Do
                                             status = GetCommunicationState()
-                                        Loop While status = 2
+                                        Loop While status = PORT_IDLE
 
                                         status = GetLastCommError()
                                         If status = 0 Then
@@ -312,7 +312,7 @@ Partial Public Class FenvalixComClass
                                             If status <> 0 Then Return status
                                             Do
                                                 status = GetCommunicationState()
-                                            Loop While status = 2
+                                            Loop While status = PORT_IDLE
 
                                             status = GetLastCommError()
                                         End If
@@ -330,7 +330,7 @@ Partial Public Class FenvalixComClass
                         If status <> 0 Then Return status
                         Do
                             status = GetCommunicationState()
-                        Loop While status = 2
+                        Loop While status = PORT_IDLE
 
                         status = GetLastCommError()
                     End If
@@ -397,7 +397,7 @@ Partial Public Class FenvalixComClass
             If status <> 0 Then Return status
             Do
                 status = GetCommunicationState()
-            Loop While status = 2
+            Loop While status = PORT_IDLE
 
             status = GetLastCommError()
             ' A refused open is returned as is, and no header lines are sent.
@@ -443,7 +443,7 @@ Partial Public Class FenvalixComClass
                 If status <> 0 Then Exit For
                 Do
                     status = GetCommunicationState()
-                Loop While status = 2
+                Loop While status = PORT_IDLE
 
                 status = GetLastCommError()
                 If status <> 0 Then Exit For
@@ -459,7 +459,7 @@ Partial Public Class FenvalixComClass
                 If status <> 0 Then Return status
                 Do
                     status = GetCommunicationState()
-                Loop While status = 2
+                Loop While status = PORT_IDLE
 
                 status = GetLastCommError()
                 ' Same rule as in AbrirCF: sTipo must be numeric text, or the comparison throws.
@@ -474,7 +474,7 @@ Partial Public Class FenvalixComClass
                         If status <> 0 Then Return status
                         Do
                             status = GetCommunicationState()
-                        Loop While status = 2
+                        Loop While status = PORT_IDLE
 
                         status = GetLastCommError()
                         If status = 0 Then
@@ -487,7 +487,7 @@ Partial Public Class FenvalixComClass
                             If status <> 0 Then Return status
                             Do
                                 status = GetCommunicationState()
-                            Loop While status = 2
+                            Loop While status = PORT_IDLE
 
                             status = GetLastCommError()
                             If status = 0 Then
@@ -500,7 +500,7 @@ Partial Public Class FenvalixComClass
                                 If status <> 0 Then Return status
                                 Do
                                     status = GetCommunicationState()
-                                Loop While status = 2
+                                Loop While status = PORT_IDLE
 
                                 status = GetLastCommError()
                                 If status = 0 Then
@@ -513,7 +513,7 @@ Partial Public Class FenvalixComClass
                                     If status <> 0 Then Return status
                                     Do
                                         status = GetCommunicationState()
-                                    Loop While status = 2
+                                    Loop While status = PORT_IDLE
 
                                     status = GetLastCommError()
                                     If status = 0 Then
@@ -526,7 +526,7 @@ Partial Public Class FenvalixComClass
                                         If status <> 0 Then Return status
                                         Do
                                             status = GetCommunicationState()
-                                        Loop While status = 2
+                                        Loop While status = PORT_IDLE
 
                                         status = GetLastCommError()
                                     End If
@@ -631,7 +631,7 @@ Partial Public Class FenvalixComClass
                                 If status <> 0 Then Return status
                                 Do
                                     status = GetCommunicationState()
-                                Loop While status = 2
+                                Loop While status = PORT_IDLE
 
                                 status = GetLastCommError()
                                 ' The item command ends the call, so its status is returned at
@@ -685,7 +685,7 @@ Partial Public Class FenvalixComClass
                         If status <> 0 Then Return status
                         Do
                             status = GetCommunicationState()
-                        Loop While status = 2
+                        Loop While status = PORT_IDLE
 
                         status = GetLastCommError()
                         Return status

@@ -43,10 +43,10 @@ Partial Public Class FenvalixComClass
             If State <> 0 Then Return State
 
             ' This busy-polls with no sleep or timeout. It returns only once the communication
-            ' state is no longer 2.
+            ' state is no longer PORT_IDLE.
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
 
             ' Response fields are read only when the last communication error is 0. Otherwise the
             ' structure is left as it was.
@@ -115,7 +115,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Retornamos el estado de la comunicacion
             uiResult = GetLastCommError()
         Catch ex As Exception
@@ -149,7 +149,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Obtenemos el estado del resultado de la comunicacion
             uiResult = GetLastCommError()
             If uiResult = 0 Then
@@ -194,7 +194,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Obtenemos el estado del resultado de la comunicacion
             uiResult = GetLastCommError()
             If uiResult = 0 Then
@@ -266,7 +266,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
 
             uiResult = GetLastCommError()
             If uiResult = 0 Then
@@ -363,7 +363,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
 
             uiResult = GetLastCommError()
             If uiResult = 0 Then
@@ -404,7 +404,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Retornamos el estado de la comunicacion
             uiResult = GetLastCommError()
         Catch ex As Exception
@@ -445,7 +445,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Obtenemos el estado del resultado de la comunicacion
             uiResult = GetLastCommError()
             If uiResult = 0 Then
@@ -491,7 +491,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
 
             uiResult = GetLastCommError()
             If uiResult = 0 Then
@@ -524,7 +524,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Retornamos el estado de la comunicacion
             uiResult = GetLastCommError()
         Catch ex As Exception
@@ -558,7 +558,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Obtenemos el estado del resultado de la comunicacion
             uiResult = GetLastCommError()
             If uiResult = 0 Then
@@ -602,7 +602,7 @@ Partial Public Class FenvalixComClass
             ' Comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Obtenemos el estado del resultado de la comunicacion
             uiResult = GetLastCommError()
         Catch ex As Exception
@@ -642,7 +642,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
 
             uiResult = GetLastCommError()
             If uiResult = 0 Then
@@ -689,7 +689,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Obtenemos el estado del resultado de la comunicacion
             uiResult = GetLastCommError()
         Catch ex As Exception
@@ -719,7 +719,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Obtenemos el estado del resultado de la comunicacion
             uiResult = GetLastCommError()
         Catch ex As Exception
@@ -752,7 +752,7 @@ Partial Public Class FenvalixComClass
             ' Si la comunicacion fue exitosa, comenzamos a verificar el status
             Do
                 State = GetCommunicationState()
-            Loop While State = 2
+            Loop While State = PORT_IDLE
             ' Obtenemos el estado del resultado de la comunicacion
             uiResult = GetLastCommError()
         Catch ex As Exception

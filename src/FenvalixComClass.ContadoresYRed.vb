@@ -63,10 +63,10 @@ Partial Public Class FenvalixComClass
 
             'Esperamos la respuesta del comando.
             Do
-                ' This busy-waits, with no sleep and no counter of its own, while the state is 2.
-                ' It ends only when the state changes.
+                ' This busy-waits, with no sleep and no counter of its own, while the state is
+                ' PORT_IDLE. It ends only when the state changes.
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             lReturnValue = GetLastCommError()
 
@@ -167,7 +167,7 @@ Partial Public Class FenvalixComClass
             'Esperamos la respuesta del comando.
             Do
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             lReturnValue = GetLastCommError()
 
@@ -295,7 +295,7 @@ Partial Public Class FenvalixComClass
             'Esperamos la respuesta del comando.
             Do
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             lReturnValue = GetLastCommError()
 
@@ -393,7 +393,7 @@ Partial Public Class FenvalixComClass
             'Esperamos la respuesta del comando.
             Do
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             lReturnValue = GetLastCommError()
 
@@ -472,7 +472,7 @@ Partial Public Class FenvalixComClass
             'Esperamos la respuesta del comando.
             Do
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             lReturnValue = GetLastCommError()
 
@@ -527,7 +527,7 @@ Partial Public Class FenvalixComClass
             'Esperamos la respuesta del comando.
             Do
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             lReturnValue = GetLastCommError()
 
@@ -645,7 +645,7 @@ Partial Public Class FenvalixComClass
             'Esperamos la respuesta del comando.
             Do
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             Dim lpFrameLength As UInteger
             ' The whole received frame is read instead of a single field. The result of
@@ -775,7 +775,7 @@ Partial Public Class FenvalixComClass
             'Esperamos la respuesta del comando.
             Do
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             lReturnValue = GetLastCommError()
 
@@ -839,7 +839,7 @@ Partial Public Class FenvalixComClass
             'Esperamos la respuesta del comando.
             Do
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             lReturnValue = GetLastCommError()
 
@@ -902,7 +902,7 @@ Partial Public Class FenvalixComClass
             'Esperamos la respuesta del comando.
             Do
                 lReturnValue = GetCommunicationState()
-            Loop While lReturnValue = 2
+            Loop While lReturnValue = PORT_IDLE
 
             lReturnValue = GetLastCommError()
 

@@ -88,11 +88,12 @@ Partial Public Class FenvalixComClass
                                     lError = lResult
                                     GoTo SalidaFuncionError
                                 End If
-                                ' This polls for as long as the state reads 2. There is no count
-                                ' or time limit here, so it returns only when the state changes.
+                                ' This polls for as long as the state reads PORT_IDLE. There is no
+                                ' count or time limit here, so it returns only when the state
+                                ' changes.
                                 Do
                                     lResult = GetCommunicationState()
-                                Loop While lResult = 2
+                                Loop While lResult = PORT_IDLE
 
                                 lError = GetLastCommError()
                                 ' The item line is the end of the method. The function returns
@@ -151,7 +152,7 @@ Partial Public Class FenvalixComClass
                         End If
                         Do
                             lResult = GetCommunicationState()
-                        Loop While lResult = 2
+                        Loop While lResult = PORT_IDLE
 
                         lError = GetLastCommError()
                         GoTo SalidaFuncionError
@@ -218,7 +219,7 @@ SalidaFuncionError:
                 If (lResult <> 0) Then Exit For
                 Do
                     lResult = GetCommunicationState()
-                Loop While lResult = 2
+                Loop While lResult = PORT_IDLE
 
                 lResult = GetLastCommError()
                 If lResult <> 0 Then
@@ -305,7 +306,7 @@ SalidaFuncionError:
                 End If
                 Do
                     lResult = GetCommunicationState()
-                Loop While lResult = 2
+                Loop While lResult = PORT_IDLE
 
                 lResult = GetLastCommError()
             End If
@@ -360,7 +361,7 @@ SalidaFuncionError:
                 If (lResult <> 0) Then Exit For
                 Do
                     lResult = GetCommunicationState()
-                Loop While lResult = 2
+                Loop While lResult = PORT_IDLE
 
                 lResult = GetLastCommError()
                 If lResult <> 0 Then
@@ -437,7 +438,7 @@ SalidaFuncionError:
                 End If
                 Do
                     lResult = GetCommunicationState()
-                Loop While lResult = 2
+                Loop While lResult = PORT_IDLE
 
                 lResult = GetLastCommError()
             End If
@@ -478,7 +479,7 @@ SalidaFuncionError:
             End If
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lError = GetLastCommError()
             If (lError = 0) Then
@@ -536,7 +537,7 @@ SalidaFuncion:
             End If
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lError = GetLastCommError()
             If (lError = 0) Then
@@ -605,7 +606,7 @@ SalidaFuncion:
             End If
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
             If (lResult = 0) Then

@@ -46,9 +46,9 @@ Partial Public Class FenvalixComClass
 
             'Enciclo hasta que la comunicacion se acabe y se retorne un resulta de recepcion
             Do
-                ' The loop polls with no pause and ends only once the state is no longer &H2.
+                ' The loop polls with no pause and ends only once the state is no longer PORT_IDLE.
                 lRes = GetCommunicationState()
-            Loop Until lRes <> &H2
+            Loop Until lRes <> PORT_IDLE
 
             ' Success or failure comes from the last communication error, not from the state that
             ' ended the loop.
@@ -223,7 +223,7 @@ Partial Public Class FenvalixComClass
             'Enciclo hasta que la comunicacion se acabe y se retorne un resulta de recepcion
             Do
                 lRes = GetCommunicationState()
-            Loop Until lRes <> &H2
+            Loop Until lRes <> PORT_IDLE
 
             lRes = GetLastCommError()
             If lRes <> 0 Then
@@ -367,7 +367,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lRes = GetCommunicationState()
-            Loop Until lRes <> &H2
+            Loop Until lRes <> PORT_IDLE
 
             lRes = GetLastCommError()
             If lRes <> 0 Then
@@ -482,7 +482,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lRes = GetCommunicationState()
-            Loop Until lRes <> &H2
+            Loop Until lRes <> PORT_IDLE
 
             lRes = GetLastCommError()
             If lRes <> 0 Then

@@ -55,10 +55,10 @@ Partial Public Class FenvalixComClass
             If lResult Then Return lResult
 
 
-            ' This loop waits while the state is 2 and has no count or timeout of its own.
+            ' This loop waits while the state is PORT_IDLE and has no count or timeout of its own.
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -110,7 +110,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -166,7 +166,7 @@ Partial Public Class FenvalixComClass
             End If
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lRes = GetLastCommError()
 
@@ -212,7 +212,7 @@ Partial Public Class FenvalixComClass
             End If
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lRes = GetLastCommError()
 
@@ -244,7 +244,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
             ' The stored rate changes only on a clean reply. A parse failure jumps to the catch,
@@ -297,7 +297,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -328,7 +328,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -352,7 +352,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
         Catch ex As Exception
@@ -393,7 +393,7 @@ Partial Public Class FenvalixComClass
             End If
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -428,7 +428,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -455,7 +455,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -479,7 +479,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -504,7 +504,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -586,7 +586,7 @@ Partial Public Class FenvalixComClass
 
         Do
             lRes = GetCommunicationState()
-        Loop While lRes = 2
+        Loop While lRes = PORT_IDLE
 
         lRes = GetLastCommError()
 
@@ -607,7 +607,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -690,7 +690,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
             lResult = GetLastCommError()
 
         Catch ex As Exception
@@ -713,7 +713,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -748,7 +748,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
@@ -781,7 +781,7 @@ Partial Public Class FenvalixComClass
 
             Do
                 lResult = GetCommunicationState()
-            Loop While lResult = 2
+            Loop While lResult = PORT_IDLE
 
             lResult = GetLastCommError()
 
