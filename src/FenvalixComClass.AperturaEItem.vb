@@ -97,10 +97,10 @@ Partial Public Class FenvalixComClass
                     ' Only the first character of sTipo is sent.
                     sCaracter = Left(sTipo, 1)
                     AddMessageField(sCaracter, 1)
-                    sCaracter = Chr(28)
+                    sCaracter = FS
                     AddMessageField(sCaracter, 1)
                     AddMessageField(sRazonSocial, sRazonSocial.Length)
-                    sCaracter = Chr(28)
+                    sCaracter = FS
                     AddMessageField(sCaracter, 1)
                     AddMessageField(sRif, sRif.Length)
                 Else
@@ -111,19 +111,19 @@ Partial Public Class FenvalixComClass
                     AddMessageField(sCaracter, 1)
                     sCaracter = Left(sTipo, 1)
                     AddMessageField(sCaracter, 1)
-                    sCaracter = Chr(28)
+                    sCaracter = FS
                     AddMessageField(sCaracter, 1)
                     AddMessageField(sRazonSocial, sRazonSocial.Length)
-                    sCaracter = Chr(28)
+                    sCaracter = FS
                     AddMessageField(sCaracter, 1)
                     AddMessageField(sRif, sRif.Length)
-                    sCaracter = Chr(28)
+                    sCaracter = FS
                     AddMessageField(sCaracter, 1)
                     AddMessageField(sFecha, sFecha.Length)
-                    sCaracter = Chr(28)
+                    sCaracter = FS
                     AddMessageField(sCaracter, 1)
                     AddMessageField(sNCD, sNCD.Length)
-                    sCaracter = Chr(28)
+                    sCaracter = FS
                     AddMessageField(sCaracter, 1)
                     AddMessageField(SMaquina, SMaquina.Length)
 

@@ -659,7 +659,7 @@ Partial Public Class FenvalixComClass
                 ' kept. The control bytes 0x02, 0x03, 0x06 and nulls are removed anywhere in the
                 ' text, not only at the ends. lpFrameLength only decides empty or not, and the
                 ' whole buffer is decoded.
-                pRetornoObtenerListaRedes.sListaRedes = System.Text.Encoding.UTF8.GetString(szField).Replace(ChrW(&H2), "").Replace(ChrW(&H3), "").Replace(ChrW(&H6), "").Replace(ChrW(&H0), "")
+                pRetornoObtenerListaRedes.sListaRedes = System.Text.Encoding.UTF8.GetString(szField).Replace(STX, "").Replace(ETX, "").Replace(ACK, "").Replace(ChrW(&H0), "")
             Else
                 pRetornoObtenerListaRedes.sListaRedes = ""
             End If

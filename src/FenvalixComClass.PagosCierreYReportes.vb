@@ -368,22 +368,22 @@ Partial Public Class FenvalixComClass
         Try
             NewMessage()
             AddMessageField("M", 1)
-            ' All four Chr(28) separators are always sent. An empty trailer still holds its
+            ' All four FS separators are always sent. An empty trailer still holds its
             ' position, so trailer 3 stays third even when 1 and 2 are empty.
-            AddMessageField(Chr(28), 1)
+            AddMessageField(FS, 1)
 
             If sExtraTrailer1.Length > 0 Then
                 AddMessageField(sExtraTrailer1, sExtraTrailer1.Length)
             End If
-            AddMessageField(Chr(28), 1)
+            AddMessageField(FS, 1)
             If sExtraTrailer2.Length > 0 Then
                 AddMessageField(sExtraTrailer2, sExtraTrailer2.Length)
             End If
-            AddMessageField(Chr(28), 1)
+            AddMessageField(FS, 1)
             If sExtraTrailer3.Length > 0 Then
                 AddMessageField(sExtraTrailer3, sExtraTrailer3.Length)
             End If
-            AddMessageField(Chr(28), 1)
+            AddMessageField(FS, 1)
             If sExtraTrailer4.Length > 0 Then
                 AddMessageField(sExtraTrailer4, sExtraTrailer4.Length)
             End If
