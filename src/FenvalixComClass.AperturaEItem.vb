@@ -16,26 +16,26 @@ Partial Public Class FenvalixComClass
         ' This 20-byte buffer holds the reply to the open command. It starts NUL-filled so that
         ' the unused tail can be trimmed off as Char.MinValue.
         Dim pszField(19) As Byte
-        pszField(0) = Convert.ToByte(0)
-        pszField(1) = Convert.ToByte(0)
-        pszField(2) = Convert.ToByte(0)
-        pszField(3) = Convert.ToByte(0)
-        pszField(4) = Convert.ToByte(0)
-        pszField(5) = Convert.ToByte(0)
-        pszField(6) = Convert.ToByte(0)
-        pszField(7) = Convert.ToByte(0)
-        pszField(8) = Convert.ToByte(0)
-        pszField(9) = Convert.ToByte(0)
-        pszField(10) = Convert.ToByte(0)
-        pszField(11) = Convert.ToByte(0)
-        pszField(12) = Convert.ToByte(0)
-        pszField(13) = Convert.ToByte(0)
-        pszField(14) = Convert.ToByte(0)
-        pszField(15) = Convert.ToByte(0)
-        pszField(16) = Convert.ToByte(0)
-        pszField(17) = Convert.ToByte(0)
-        pszField(18) = Convert.ToByte(0)
-        pszField(19) = Convert.ToByte(0)
+        pszField(0) = 0
+        pszField(1) = 0
+        pszField(2) = 0
+        pszField(3) = 0
+        pszField(4) = 0
+        pszField(5) = 0
+        pszField(6) = 0
+        pszField(7) = 0
+        pszField(8) = 0
+        pszField(9) = 0
+        pszField(10) = 0
+        pszField(11) = 0
+        pszField(12) = 0
+        pszField(13) = 0
+        pszField(14) = 0
+        pszField(15) = 0
+        pszField(16) = 0
+        pszField(17) = 0
+        pszField(18) = 0
+        pszField(19) = 0
 
 
         Dim sRespuesta As String = ""
@@ -48,8 +48,7 @@ Partial Public Class FenvalixComClass
 
         Try
             NewMessage()
-            Dim UIComando As String = "!"
-            AddMessageField(UIComando, 1)
+            AddMessageField("!", 1)
             status = SendSerialMessage()
             If status <> 0 Then Return status
             Do
@@ -141,8 +140,7 @@ Partial Public Class FenvalixComClass
                 End If
 
                 GetResponseField(pszField, lAnswerField, 1)
-                Dim stR As String = System.Text.Encoding.ASCII.GetString(pszField)
-                sRespuesta = stR.Trim(Char.MinValue)
+                sRespuesta = System.Text.Encoding.ASCII.GetString(pszField).Trim(Char.MinValue)
                 ' The reply is read as "<invoice number>*<last cancelled number>". It is parsed
                 ' only when '*' appears after position 0. Otherwise pRetornoAbrirFactura keeps
                 ' whatever it held before.
@@ -173,8 +171,7 @@ Partial Public Class FenvalixComClass
                 If status <> 0 Then Return status
                 If status = 0 Then
                     GetResponseField(pszField, lAnswerField, 1)
-                    Dim stR As String = System.Text.Encoding.ASCII.GetString(pszField)
-                    sRespuesta = stR.Trim(Char.MinValue)
+                    sRespuesta = System.Text.Encoding.ASCII.GetString(pszField).Trim(Char.MinValue)
                     Dim splitPosition As Integer = sRespuesta.IndexOf("*")
                     If (splitPosition > 0) Then
                         pRetornoAbrirFactura.uiNumeroFactura = System.Convert.ToUInt32(Left(sRespuesta, splitPosition))
@@ -355,26 +352,26 @@ Partial Public Class FenvalixComClass
 
         Dim status As UInt32 = 0
         Dim pszField(19) As Byte
-        pszField(0) = Convert.ToByte(0)
-        pszField(1) = Convert.ToByte(0)
-        pszField(2) = Convert.ToByte(0)
-        pszField(3) = Convert.ToByte(0)
-        pszField(4) = Convert.ToByte(0)
-        pszField(5) = Convert.ToByte(0)
-        pszField(6) = Convert.ToByte(0)
-        pszField(7) = Convert.ToByte(0)
-        pszField(8) = Convert.ToByte(0)
-        pszField(9) = Convert.ToByte(0)
-        pszField(10) = Convert.ToByte(0)
-        pszField(11) = Convert.ToByte(0)
-        pszField(12) = Convert.ToByte(0)
-        pszField(13) = Convert.ToByte(0)
-        pszField(14) = Convert.ToByte(0)
-        pszField(15) = Convert.ToByte(0)
-        pszField(16) = Convert.ToByte(0)
-        pszField(17) = Convert.ToByte(0)
-        pszField(18) = Convert.ToByte(0)
-        pszField(19) = Convert.ToByte(0)
+        pszField(0) = 0
+        pszField(1) = 0
+        pszField(2) = 0
+        pszField(3) = 0
+        pszField(4) = 0
+        pszField(5) = 0
+        pszField(6) = 0
+        pszField(7) = 0
+        pszField(8) = 0
+        pszField(9) = 0
+        pszField(10) = 0
+        pszField(11) = 0
+        pszField(12) = 0
+        pszField(13) = 0
+        pszField(14) = 0
+        pszField(15) = 0
+        pszField(16) = 0
+        pszField(17) = 0
+        pszField(18) = 0
+        pszField(19) = 0
 
 
         Dim sRespuesta As String = ""
@@ -404,8 +401,7 @@ Partial Public Class FenvalixComClass
             If status <> 0 Then Return status
             If status = 0 Then
                 GetResponseField(pszField, lAnswerField, 1)
-                Dim stR As String = System.Text.Encoding.ASCII.GetString(pszField)
-                sRespuesta = stR.Trim(Char.MinValue)
+                sRespuesta = System.Text.Encoding.ASCII.GetString(pszField).Trim(Char.MinValue)
                 Dim splitPosition As Integer = sRespuesta.IndexOf("*")
                 If (splitPosition > 0) Then
                     pRetornoAbrirFactura.uiNumeroFactura = System.Convert.ToUInt32(Left(sRespuesta, splitPosition))

@@ -226,8 +226,7 @@ Partial Public Class FenvalixComClass
     Public Function ConfigurarDatosFiscalizacion(ByVal sRazonSocialContribuyente As String, ByVal sDireccionFiscalContribuyente As String, ByVal sRifContribuyente As String, ByVal usTasa1 As UShort, ByVal usTasa2 As UShort, ByVal usTasa3 As UShort, Optional uiKey As UInteger = 0) As UInteger
         ' This sends nothing to the device and ignores every parameter, including uiKey. It always
         ' returns INVALID_FUNCTION.
-        Dim uiResult = INVALID_FUNCTION
-        Return uiResult
+        Return INVALID_FUNCTION
     End Function
 
     ''' <summary>
@@ -238,8 +237,7 @@ Partial Public Class FenvalixComClass
     ''' <remarks></remarks>
     Public Function ConfigurarRif(ByVal sRifContribuyente As String, Optional uiKey As UInteger = 0) As UInteger
         ' This sends nothing and always returns INVALID_FUNCTION, whatever RIF is passed.
-        Dim uiResult = INVALID_FUNCTION
-        Return uiResult
+        Return INVALID_FUNCTION
     End Function
 
 #End Region

@@ -456,11 +456,9 @@ SalidaFuncionError:
     Public Function Subtotal() As UInt32
         Dim lResult As UInt32 = 0
         Dim lError As UInt32
-        Dim sDescAux(19) As Byte
-        Dim sDescAux2 As Byte()
+        Dim sDescAux2(19) As Byte
         Dim lLength As UInt32
 
-        sDescAux2 = sDescAux
         lResult = 0
 
         ' Results are reset first, so a failed call leaves zeros rather than the previous
@@ -515,11 +513,9 @@ SalidaFuncion:
     Public Function SubtotalT_sinRetorno(ByVal sMontoPago As String) As UInt32
         Dim lResult As UInt32 = 0
         Dim lError As UInt32
-        Dim sDescAux(19) As Byte
-        Dim sDescAux2 As Byte()
+        Dim sDescAux2(19) As Byte
         Dim lLength As UInt32
 
-        sDescAux2 = sDescAux
         lResult = 0
 
         pRetornoSubtotal.llSubtotal = 0
@@ -560,11 +556,9 @@ SalidaFuncion:
 
     Public Function SubtotalT(ByVal sMontoPago As String) As UInt32
         Dim lResult As UInt32 = 0
-        Dim sDescAux(1024) As Byte
-        Dim sDescAux2 As Byte()
+        Dim sDescAux2(1024) As Byte
         Dim lLength As UInt32
         Dim sMontoPagoAux As String = ""
-        sDescAux2 = sDescAux
 
         ' Every total is zeroed before sending, so a failed or partial call never leaves values
         ' from an earlier request.

@@ -200,8 +200,7 @@ Partial Public Class FenvalixComClass
         Try
             NewMessage()
             Dim lResult As UInt32
-            Dim sOption As String = (Chr(149))
-            AddMessageField(sOption, 1)
+            AddMessageField(Chr(149), 1)
             AddMessageField(Left(sTipo, 1), 1)
             AddMessageField(sDescripcionPago, 20)
             AddMessageField(sMontoPago, 14)
@@ -234,8 +233,7 @@ Partial Public Class FenvalixComClass
 
             NewMessage()
 
-            Dim sTasaDivisa As String = (Chr(148))
-            AddMessageField(sTasaDivisa, 1)
+            AddMessageField(Chr(148), 1)
 
             lResult = SendSerialMessage()
             If lResult Then
@@ -285,8 +283,7 @@ Partial Public Class FenvalixComClass
 
             NewMessage()
 
-            Dim sEstablecerTasaDivisa As String = (Chr(147))
-            AddMessageField(sEstablecerTasaDivisa, 1)
+            AddMessageField(Chr(147), 1)
 
             AddMessageField(tasa, 9)
 
