@@ -377,10 +377,6 @@ Partial Public Class FenvalixComClass
         Dim sRespuesta As String = ""
         Dim lAnswerField As UInt32 = 0
 
-        Dim pszAnswerField(256) As Byte
-
-        Dim nombreModeloImpresora As String = ""
-
         Try
             NewMessage()
             Dim sCaracter As String = "L"
@@ -547,8 +543,6 @@ Partial Public Class FenvalixComClass
     ''' </summary>
     Public Function Item(ByVal sDescripcion As String, ByVal sCantidad As String, ByVal sPrecio As String, ByVal sImpuesto As String, ByVal sTipo As String, Optional ByVal iCW As Integer = 40) As UInt32
         Dim status As UInt32 = 0
-        Dim pszLn As String = Space(20)
-        Dim iQty As UInt32 = 0
         Dim total As Decimal = 0D
         Dim AmtItem As String = ""
         Dim QtyItem As String = ""

@@ -367,10 +367,7 @@ Partial Public Class FenvalixComClass
 
 
     Public Function ObtenerEstadoConexion() As UInt16
-        Dim szField(512) As Byte
-        Dim lFieldLength As UInteger
         Dim lReturnValue As UInteger
-        Dim sReturn As String = ""
 
         Try
 
@@ -431,10 +428,7 @@ Partial Public Class FenvalixComClass
     ''' </history>
     ''' -----------------------------------------------------------------------------
     Public Function EstablecerRedInalambrica(ByVal sSsid As String, ByVal sPassw As String) As UInt16
-        Dim szField(512) As Byte
-        Dim lFieldLength As UInteger
         Dim lReturnValue As UInteger
-        Dim sReturn As String = ""
 
         Try
 
@@ -620,9 +614,7 @@ Partial Public Class FenvalixComClass
         ' The upper bound is 4000, so the buffer holds 4001 bytes, compared with 513 elsewhere.
         ' The whole raw frame with the list is read into it.
         Dim szField(4000) As Byte
-        Dim lFieldLength As UInteger
         Dim lReturnValue As UInteger
-        Dim sReturn As String = ""
 
         Try
 
@@ -689,10 +681,7 @@ Partial Public Class FenvalixComClass
     ''' </history>
     ''' -----------------------------------------------------------------------------
     Public Function EstablecerUrl(ByVal sUrl As String) As UInt16
-        Dim szField(512) As Byte
-        Dim lFieldLength As UInteger
         Dim lReturnValue As UInt16
-        Dim sReturn As String = ""
         'Variable busqueda por Puerto y Protocolo 
         Dim iIndic As Integer
 
@@ -804,10 +793,7 @@ Partial Public Class FenvalixComClass
     ''' </history>
     ''' -----------------------------------------------------------------------------
     Public Function EstablecerClave(ByVal sKey As String) As UInt16
-        Dim szField(512) As Byte
-        Dim lFieldLength As UInteger
         Dim lReturnValue As UInt16
-        Dim sReturn As String = ""
 
         Try
 
@@ -867,10 +853,7 @@ Partial Public Class FenvalixComClass
     ''' </history>
     ''' -----------------------------------------------------------------------------
     Public Function ActualizarFw(ByVal sFwName) As UInt16
-        Dim szField(512) As Byte
-        Dim lFieldLength As UInteger
         Dim lReturnValue As UInt16
-        Dim sReturn As String = ""
 
         Try
 

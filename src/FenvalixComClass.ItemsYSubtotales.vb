@@ -17,13 +17,10 @@ Partial Public Class FenvalixComClass
     ''' </summary>
     Public Function Item2(ByVal sDescripcion As String, ByVal sCantidad As String, ByVal sPrecio As String, ByVal sImpuesto As String, ByVal sTipo As String, ByVal sUnidad As String, Optional ByVal iCW As Integer = 40) As UInt32
         Dim lResult As UInt32 = 0
-        Dim sDescAux As String = Space(20)
         Dim lError As UInt32 = 0
         Dim sDescAux2 As String
         Dim sPrecio2 As String
         Dim sTotalItem As Decimal = 0
-        Dim sDescAux3 As String = ""
-        Dim sPrecio3 As String = ""
         Dim tx As Decimal = 0
         Dim pr As Decimal = 0
         ' Leading zeros are stripped, and an empty or all-zero value becomes "0". This lets CDec
@@ -179,13 +176,10 @@ SalidaFuncionError:
 
     Public Function ItemDesc(ByVal sDescripcion As String, ByVal sCantidad As String, ByVal sPrecio As String, ByVal sImpuesto As String, ByVal sTipo As String, Optional ByVal iCW As Integer = 40) As UInt32
         Dim lResult As UInt32 = 0
-        Dim sDescAux As String = Space(20)
         Dim lError As UInt32 = 0
         Dim sDescAux2 As String
         Dim sPrecio2 As String
         Dim sTotalItem As Decimal = 0
-        Dim sDescAux3 As String = ""
-        Dim sPrecio3 As String = ""
 
         sPrecio = sPrecio.TrimStart("0")
         sCantidad = sCantidad.TrimStart("0")
@@ -326,13 +320,10 @@ SalidaFuncionError:
     ''' </summary>
     Public Function ItemDev(ByVal sDescripcion As String, ByVal sCantidad As String, ByVal sPrecio As String, ByVal sImpuesto As String, ByVal sTipo As String, Optional ByVal iCW As Integer = 40) As UInt32
         Dim lResult As UInt32 = 0
-        Dim sDescAux As String = Space(20)
         Dim lError As UInt32 = 0
         Dim sDescAux2 As String
         Dim sPrecio2 As String
         Dim sTotalItem As Decimal = 0
-        Dim sDescAux3 As String = ""
-        Dim sPrecio3 As String = ""
 
         sPrecio = sPrecio.TrimStart("0")
         sCantidad = sCantidad.TrimStart("0")
@@ -558,7 +549,6 @@ SalidaFuncion:
         Dim lResult As UInt32 = 0
         Dim sDescAux2(1024) As Byte
         Dim lLength As UInt32
-        Dim sMontoPagoAux As String = ""
 
         ' Every total is zeroed before sending, so a failed or partial call never leaves values
         ' from an earlier request.

@@ -266,8 +266,6 @@ Partial Public Class FenvalixComClass
     End Function
     Public Function EstablecerTasaDivisa(ByVal tasa As String) As UInt16
 
-        Dim pDatPos(512) As Byte
-        Dim sLinea = ""
         ' The rate is sent as 9 characters: the rightmost 9 if longer, zero-padded if shorter
         ' ("12345" becomes "000012345"). Nothing is removed from it, so any separator in tasa is
         ' sent as is.
