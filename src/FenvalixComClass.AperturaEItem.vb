@@ -39,7 +39,7 @@ Partial Public Class FenvalixComClass
 
 
         Dim sRespuesta As String = ""
-        Dim lAnswerField As UInt32 = 0
+        Dim lAnswerLength As UInt32 = 0
 
         ' The upper bound 256 makes this 257 bytes. Array.Clear below covers indices 0 to 255.
         Dim pszAnswerField(256) As Byte
@@ -64,16 +64,16 @@ Partial Public Class FenvalixComClass
                 ' Fields 1 to 4 are read only to move on to field 5, which holds the model name.
                 ' The buffer is cleared between reads so that bytes left from a longer earlier
                 ' field cannot end up in the trimmed name.
-                GetResponseField(pszAnswerField, lAnswerField, 1)
+                GetResponseField(pszAnswerField, lAnswerLength, 1)
                 Array.Clear(pszAnswerField, 0, 256)
-                GetResponseField(pszAnswerField, lAnswerField, 2)
+                GetResponseField(pszAnswerField, lAnswerLength, 2)
                 Array.Clear(pszAnswerField, 0, 256)
-                GetResponseField(pszAnswerField, lAnswerField, 3)
+                GetResponseField(pszAnswerField, lAnswerLength, 3)
                 Array.Clear(pszAnswerField, 0, 256)
-                GetResponseField(pszAnswerField, lAnswerField, 4)
+                GetResponseField(pszAnswerField, lAnswerLength, 4)
                 Array.Clear(pszAnswerField, 0, 256)
-                GetResponseField(pszAnswerField, lAnswerField, 5)
-                If lAnswerField > 0 Then
+                GetResponseField(pszAnswerField, lAnswerLength, 5)
+                If lAnswerLength > 0 Then
                     ' The NUL padding is stripped first, then spaces, so the name matches the
                     ' literals below exactly.
                     nombreModeloImpresora = Trim(Text.Encoding.ASCII.GetString(pszAnswerField).Trim(Char.MinValue))
@@ -139,7 +139,7 @@ Partial Public Class FenvalixComClass
                     Return status
                 End If
 
-                GetResponseField(pszField, lAnswerField, 1)
+                GetResponseField(pszField, lAnswerLength, 1)
                 sRespuesta = System.Text.Encoding.ASCII.GetString(pszField).Trim(Char.MinValue)
                 ' The reply is read as "<invoice number>*<last cancelled number>". It is parsed
                 ' only when '*' appears after position 0. Otherwise pRetornoAbrirFactura keeps
@@ -170,7 +170,7 @@ Partial Public Class FenvalixComClass
                 status = GetLastCommError()
                 If status <> 0 Then Return status
                 If status = 0 Then
-                    GetResponseField(pszField, lAnswerField, 1)
+                    GetResponseField(pszField, lAnswerLength, 1)
                     sRespuesta = System.Text.Encoding.ASCII.GetString(pszField).Trim(Char.MinValue)
                     Dim splitPosition As Integer = sRespuesta.IndexOf("*")
                     If (splitPosition > 0) Then
@@ -182,15 +182,15 @@ Partial Public Class FenvalixComClass
                 ' This is the number of "V" lines for the name, counting the 14-character "Razon
                 ' Social: " prefix. For example, a 30-character name with iCw 40 gives
                 ' (44 - 1) \ 40 + 1 = 2 lines: prefix plus 26 characters, then the last 4 characters.
-                Dim nlineasRif As Integer = 14 + sRazonSocial.Length
-                If nlineasRif = iCw Then
-                    nlineasRif = 1
+                Dim nlineasRazonSocial As Integer = 14 + sRazonSocial.Length
+                If nlineasRazonSocial = iCw Then
+                    nlineasRazonSocial = 1
                 Else
-                    nlineasRif = (nlineasRif - 1) \ iCw
-                    nlineasRif = nlineasRif + 1
+                    nlineasRazonSocial = (nlineasRazonSocial - 1) \ iCw
+                    nlineasRazonSocial = nlineasRazonSocial + 1
                 End If
                 Dim i As Integer
-                For i = 1 To nlineasRif
+                For i = 1 To nlineasRazonSocial
                     NewMessage()
                     sCaracter = "V"
                     AddMessageField(sCaracter, 1)
@@ -375,7 +375,7 @@ Partial Public Class FenvalixComClass
 
 
         Dim sRespuesta As String = ""
-        Dim lAnswerField As UInt32 = 0
+        Dim lAnswerLength As UInt32 = 0
 
         Try
             NewMessage()
@@ -396,7 +396,7 @@ Partial Public Class FenvalixComClass
             ' A refused open is returned as is, and no header lines are sent.
             If status <> 0 Then Return status
             If status = 0 Then
-                GetResponseField(pszField, lAnswerField, 1)
+                GetResponseField(pszField, lAnswerLength, 1)
                 sRespuesta = System.Text.Encoding.ASCII.GetString(pszField).Trim(Char.MinValue)
                 Dim splitPosition As Integer = sRespuesta.IndexOf("*")
                 If (splitPosition > 0) Then
@@ -405,15 +405,15 @@ Partial Public Class FenvalixComClass
                 End If
             End If
 
-            Dim nlineasRif As Integer = 14 + sRazonSocial.Length
-            If nlineasRif = iCw Then
-                nlineasRif = 1
+            Dim nlineasRazonSocial As Integer = 14 + sRazonSocial.Length
+            If nlineasRazonSocial = iCw Then
+                nlineasRazonSocial = 1
             Else
-                nlineasRif = (nlineasRif - 1) \ iCw
-                nlineasRif = nlineasRif + 1
+                nlineasRazonSocial = (nlineasRazonSocial - 1) \ iCw
+                nlineasRazonSocial = nlineasRazonSocial + 1
             End If
             Dim i As Integer
-            For i = 1 To nlineasRif
+            For i = 1 To nlineasRazonSocial
                 NewMessage()
                 sCaracter = "V"
                 AddMessageField(sCaracter, 1)
@@ -544,10 +544,10 @@ Partial Public Class FenvalixComClass
     Public Function Item(ByVal sDescripcion As String, ByVal sCantidad As String, ByVal sPrecio As String, ByVal sImpuesto As String, ByVal sTipo As String, Optional ByVal iCW As Integer = 40) As UInt32
         Dim status As UInt32 = 0
         Dim total As Decimal = 0D
+        Dim DescItem As String = ""
         Dim AmtItem As String = ""
-        Dim QtyItem As String = ""
+        Dim newQty As Decimal = 0D
         Dim newPrice As Decimal = 0D
-        Dim newAmount As Decimal = 0D
 
         ' Leading zeros are removed, and an all-zero or empty value becomes "0" so that CDec below
         ' does not fail on an empty string.
@@ -567,10 +567,10 @@ Partial Public Class FenvalixComClass
             total = CDec(sCantidad) / 1000D * CDec(sPrecio)
             total = Math.Round(total, 0, MidpointRounding.AwayFromZero)
 
-            ' With the same input, newPrice is 1.500 and newAmount is 2.50, printed as
+            ' With the same input, newQty is 1.500 and newPrice is 2.50, printed as
             ' "1.500x2.50". ToString uses the current culture's decimal separator.
-            newPrice = CDec(sCantidad) / 1000D
-            newAmount = CDec(sPrecio) / 100D
+            newQty = CDec(sCantidad) / 1000D
+            newPrice = CDec(sPrecio) / 100D
 
             Dim splitList As List(Of String) = SplitStringByLength(sDescripcion, iCW)
             ' i counts the parts still to come after the current one. It reaches 0 only on the
@@ -581,7 +581,7 @@ Partial Public Class FenvalixComClass
                     ' With a quantity of exactly 1, the last description part is cut into
                     ' 20-character pieces. The final piece becomes the item's own description
                     ' field, and any earlier pieces are printed as non-fiscal text.
-                    If (newPrice = 1D) Then
+                    If (newQty = 1D) Then
                         Dim lst As List(Of String) = SplitStringByLength(part, 20)
                         Dim j As Integer = lst.Count - 1
                         For Each p As String In lst
@@ -590,29 +590,29 @@ Partial Public Class FenvalixComClass
                                 ' otherwise "N" with 10 digits. With quantity 1, the rounded total
                                 ' equals the price, so this test also sizes sPrecio.
                                 If (total > 9999999999D) Then
-                                    AmtItem = p
-                                    AmtItem = AmtItem.PadRight(20)
-                                    QtyItem = sPrecio.PadLeft(12, "0"c)
+                                    DescItem = p
+                                    DescItem = DescItem.PadRight(20)
+                                    AmtItem = sPrecio.PadLeft(12, "0"c)
                                     NewMessage()
                                     Dim sCaracter As String = "H"
                                     AddMessageField(sCaracter, 1)
                                     sCaracter = Left(sTipo, 1)
                                     AddMessageField(sCaracter, 1)
-                                    AddMessageField(AmtItem, 20)
-                                    AddMessageField(QtyItem, 12)
+                                    AddMessageField(DescItem, 20)
+                                    AddMessageField(AmtItem, 12)
                                     sCaracter = Left(sImpuesto, 1)
                                     AddMessageField(sCaracter, 1)
                                 Else
-                                    AmtItem = p
-                                    AmtItem = AmtItem.PadRight(20)
-                                    QtyItem = sPrecio.PadLeft(10, "0"c)
+                                    DescItem = p
+                                    DescItem = DescItem.PadRight(20)
+                                    AmtItem = sPrecio.PadLeft(10, "0"c)
                                     NewMessage()
                                     Dim sCaracter As String = "N"
                                     AddMessageField(sCaracter, 1)
                                     sCaracter = Left(sTipo, 1)
                                     AddMessageField(sCaracter, 1)
-                                    AddMessageField(AmtItem, 20)
-                                    AddMessageField(QtyItem, 10)
+                                    AddMessageField(DescItem, 20)
+                                    AddMessageField(AmtItem, 10)
                                     sCaracter = Left(sImpuesto, 1)
                                     AddMessageField(sCaracter, 1)
                                 End If
@@ -644,29 +644,29 @@ Partial Public Class FenvalixComClass
                             Return status
                         End If
                         If (total > 9999999999D) Then
-                            AmtItem = newPrice.ToString("F3") & "x" & newAmount.ToString("F2")
-                            AmtItem = AmtItem.PadRight(20)
-                            QtyItem = total.ToString.PadLeft(12, "0"c)
+                            DescItem = newQty.ToString("F3") & "x" & newPrice.ToString("F2")
+                            DescItem = DescItem.PadRight(20)
+                            AmtItem = total.ToString.PadLeft(12, "0"c)
                             NewMessage()
                             Dim sCaracter As String = "H"
                             AddMessageField(sCaracter, 1)
                             sCaracter = Left(sTipo, 1)
                             AddMessageField(sCaracter, 1)
-                            AddMessageField(AmtItem, 20)
-                            AddMessageField(QtyItem, 12)
+                            AddMessageField(DescItem, 20)
+                            AddMessageField(AmtItem, 12)
                             sCaracter = Left(sImpuesto, 1)
                             AddMessageField(sCaracter, 1)
                         Else
-                            AmtItem = newPrice.ToString("F3") & "x" & newAmount.ToString("F2")
-                            AmtItem = AmtItem.PadRight(20)
-                            QtyItem = total.ToString.PadLeft(10, "0"c)
+                            DescItem = newQty.ToString("F3") & "x" & newPrice.ToString("F2")
+                            DescItem = DescItem.PadRight(20)
+                            AmtItem = total.ToString.PadLeft(10, "0"c)
                             NewMessage()
                             Dim sCaracter As String = "N"
                             AddMessageField(sCaracter, 1)
                             sCaracter = Left(sTipo, 1)
                             AddMessageField(sCaracter, 1)
-                            AddMessageField(AmtItem, 20)
-                            AddMessageField(QtyItem, 10)
+                            AddMessageField(DescItem, 20)
+                            AddMessageField(AmtItem, 10)
                             sCaracter = Left(sImpuesto, 1)
                             AddMessageField(sCaracter, 1)
                         End If

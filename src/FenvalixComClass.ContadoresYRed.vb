@@ -329,22 +329,22 @@ Partial Public Class FenvalixComClass
 
                     sReturn = System.Text.Encoding.ASCII.GetString(szField).Trim(vbNullChar)
 
-                    Dim iSingalQty As Integer
+                    Dim iSignalQty As Integer
                     If Len(Trim(sReturn)) > 0 Then
                         ' Convert.ToInt16 throws on text that is not a number within Int16 range.
                         ' The call then returns UNKNOWN_ERROR, with the IP address and SSID
                         ' already stored.
-                        iSingalQty = Convert.ToInt16(sReturn)
+                        iSignalQty = Convert.ToInt16(sReturn)
                         ' The bands are: above 95 is Excelent, 55 to 95 Very Good, 49 to 54 Good,
                         ' 30 to 48 Not Good, and 29 or less, negatives included, Bad. Callers
                         ' receive these labels as text, spelled exactly as here.
-                        If iSingalQty > 95 Then
+                        If iSignalQty > 95 Then
                             pRetornoObtenerInfoRed.sSignalQty = "Excelent"
-                        ElseIf iSingalQty > 54 And iSingalQty <= 95 Then
+                        ElseIf iSignalQty > 54 And iSignalQty <= 95 Then
                             pRetornoObtenerInfoRed.sSignalQty = "Very Good"
-                        ElseIf iSingalQty > 48 And iSingalQty <= 54 Then
+                        ElseIf iSignalQty > 48 And iSignalQty <= 54 Then
                             pRetornoObtenerInfoRed.sSignalQty = "Good"
-                        ElseIf iSingalQty > 29 And iSingalQty <= 48 Then
+                        ElseIf iSignalQty > 29 And iSignalQty <= 48 Then
                             pRetornoObtenerInfoRed.sSignalQty = "Not Good"
                         Else
                             pRetornoObtenerInfoRed.sSignalQty = "Bad"

@@ -15,7 +15,7 @@ Partial Public Class FenvalixComClass
     Function ObtenerReporteMf(sNumZ As String) As UShort
         ' The closing number is text: empty asks for the current day, otherwise that closing.
         ' Amounts in this reply are stored as whole numbers with no scaling.
-        Dim iIndex As UInt32
+        Dim lLength As UInt32
         Dim lRes As UInt32
         ' A VB array bound gives 1025 bytes. Unused bytes stay zero and are trimmed after
         ' decoding.
@@ -58,7 +58,7 @@ Partial Public Class FenvalixComClass
             End If
 
             'Obtenemos el resultado de la operacion realizada
-            GetResponseField(pData, iIndex, 1)
+            GetResponseField(pData, lLength, 1)
             sBufftmp = System.Text.Encoding.ASCII.GetString(pData)
             ' NUL padding is removed from both ends. A reply of only spaces counts as empty.
             sBufftmp = sBufftmp.Trim({Chr(0)})
@@ -193,25 +193,25 @@ Partial Public Class FenvalixComClass
     Function ObtenerReporteMf2(sNumZ As String) As UShort
         ' This reply is split on "*" and read by index. Amounts come as whole hundredths and are
         ' divided by 100.
-        Dim iIndex As UInt32
+        Dim lLength As UInt32
         Dim lRes As UInt32
         Dim pData(2048) As Byte
         Dim sBufftmp() As String 'Guarda la informacion de la respuesta en el puerto serial
-        Dim sPosicionLimite As String
+        Dim sComando As String
 
         'Comando para obtener el reporte mf2
         Try
             NewMessage()
-            ' The command sent is kept in sPosicionLimite because the reply layout is chosen from
+            ' The command sent is kept in sComando because the reply layout is chosen from
             ' it below.
             If (sNumZ.Length = 0) Then
                 'Se va a pedir el X1
-                sPosicionLimite = "Y6"
-                AddMessageField(sPosicionLimite, 2)
+                sComando = "Y6"
+                AddMessageField(sComando, 2)
             Else
                 'Se va a pedir el X0,XZ en este caso se agrega el numero de Z a consultar
-                sPosicionLimite = "Y8"
-                AddMessageField(sPosicionLimite, 2)
+                sComando = "Y8"
+                AddMessageField(sComando, 2)
                 AddMessageField(sNumZ.PadLeft(4, "0"), 4)
             End If
             'Hasta aquI tenemos armado el comando para consultar el reporte MF
@@ -231,7 +231,7 @@ Partial Public Class FenvalixComClass
             End If
 
             'Obtenemos el resultado de la operacion realizada
-            GetResponseField(pData, iIndex, 1)
+            GetResponseField(pData, lLength, 1)
             ' The raw reply is stored before parsing, so it is still there if parsing raises.
             pRetornoMF2.sData = System.Text.Encoding.ASCII.GetString(pData).Trim({Chr(0)})
 
@@ -267,7 +267,7 @@ Partial Public Class FenvalixComClass
                 ' The Y6 and Y8 replies share indexes 0 to 22; after that the Y8 reply carries 14
                 ' more fields, so every later index is 14 higher (rates at 23 vs 37, serial at 42
                 ' vs 56, IGTF tax on returns at 52 vs 66).
-                If sPosicionLimite = "Y6" Then
+                If sComando = "Y6" Then
                     pRetornoMF2.llAlicuota_G = Convert.ToDouble(sBufftmp(23)) / 100
                     pRetornoMF2.llAlicuota_R = Convert.ToDouble(sBufftmp(24)) / 100
                     pRetornoMF2.llAlicuota_A = Convert.ToDouble(sBufftmp(25)) / 100
@@ -350,7 +350,7 @@ Partial Public Class FenvalixComClass
 
         ' The Y7 transaction report uses its own field layout with no closing number, and it fills
         ' the same structure as ObtenerReporteMf2.
-        Dim iIndex As UInt32
+        Dim lLength As UInt32
         Dim lRes As UInt32
         Dim pData(2048) As Byte
         Dim sBufftmp() As String
@@ -375,7 +375,7 @@ Partial Public Class FenvalixComClass
             End If
 
             'Obtenemos el resultado de la operacion realizada
-            GetResponseField(pData, iIndex, 1)
+            GetResponseField(pData, lLength, 1)
 
             pRetornoMF2.sData = System.Text.Encoding.ASCII.GetString(pData).Trim({Chr(0)})
 
@@ -464,7 +464,7 @@ Partial Public Class FenvalixComClass
     Function ObtenerReporteInformativo() As UInt32
         ' The general information reply mixes fixed-width text fields with "*"-ended rate fields,
         ' in the order read below.
-        Dim iIndex As UInt32
+        Dim lLength As UInt32
         Dim lRes As UInt32
         Dim pData(512) As Byte
         Dim sBufftmp As String = ""    'Guarda la informacion en caso de encontrarse dos de valores
@@ -490,7 +490,7 @@ Partial Public Class FenvalixComClass
             End If
 
             'Obtenemos el resultado de la operacion realizada
-            GetResponseField(pData, iIndex, 1)
+            GetResponseField(pData, lLength, 1)
 
             sBufftmp = System.Text.Encoding.ASCII.GetString(pData)
             sBufftmp = sBufftmp.Trim({Chr(0)})
