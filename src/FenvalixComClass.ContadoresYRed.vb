@@ -1,9 +1,3 @@
-Imports System.Runtime.InteropServices
-Imports System.Text
-Imports System.IO.Compression
-
-Imports System.Security.Cryptography
-
 Partial Public Class FenvalixComClass
 #Region "Variable global"
 

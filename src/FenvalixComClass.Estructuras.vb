@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports System.IO.Ports
 
 Partial Public Class FenvalixComClass
 

@@ -2,10 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Imports System
-Imports System.IO.Ports
 Imports System.Text
-Imports System.Net.Sockets
-Imports System.Runtime
 
 Partial Public Class FenvalixComClass
 

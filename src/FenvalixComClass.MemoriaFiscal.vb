@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices.ComTypes
-
 Partial Public Class FenvalixComClass
 
 

@@ -1,8 +1,5 @@
 Imports System
-Imports System.IO.Ports
 Imports System.Text
-Imports System.Runtime.InteropServices
-Imports System.Net.Mail
 
 Partial Public Class FenvalixComClass
 
