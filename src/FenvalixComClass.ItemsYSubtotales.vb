@@ -18,7 +18,7 @@ Partial Public Class FenvalixComClass
         Dim sDescAux2 As String
         Dim sPrecio2 As String
         Dim sTotalItem As Decimal = 0
-        Dim tx As Decimal = 0
+        Dim qty As Decimal = 0
         Dim pr As Decimal = 0
         ' Leading zeros are stripped, and an empty or all-zero value becomes "0". This lets CDec
         ' parse it and keeps the totals at zero instead of throwing.
@@ -35,7 +35,7 @@ Partial Public Class FenvalixComClass
             ' = 375, which is 3.75 in currency.
             sTotalItem = Convert.ToDouble(CDec(sCantidad) / 1000) * Convert.ToDouble(sPrecio)
             sTotalItem = Math.Round(sTotalItem, 0, MidpointRounding.AwayFromZero)
-            tx = CDec(sCantidad) / 1000
+            qty = CDec(sCantidad) / 1000
             pr = CDec(sPrecio) / 100
             Dim itemLines As List(Of String) = SplitStringByLength(sDescripcion, iCW)
             Dim lineCount As Integer = itemLines.Count - 1
@@ -47,7 +47,7 @@ Partial Public Class FenvalixComClass
                     ' A quantity of exactly 1 (sCantidad "1000") prints the last line itself as
                     ' the item text, priced at the unit price. Any other quantity prints that line
                     ' as text and uses a "qty unit xprice" text for the item.
-                    If tx = 1 Then
+                    If qty = 1 Then
                         Dim itemSubLines As List(Of String) = SplitStringByLength(LineContent, 20)
                         Dim subLineCount As Integer = itemSubLines.Count - 1
                         Dim sublineContent As String
@@ -113,11 +113,11 @@ Partial Public Class FenvalixComClass
                             GoTo SalidaFuncionError
                         End If
                         If sTotalItem > 9999999999 Then
-                            ' Example: sCantidad "1500", sPrecio "250", sUnidad "KG" give tx 1.5,
+                            ' Example: sCantidad "1500", sPrecio "250", sUnidad "KG" give qty 1.5,
                             ' pr 2.50 and a total of 375. The text is "1.500 KG x2.50" and the
                             ' amount is "0000000375". The F3 and F2 formats use the current
                             ' culture's decimal separator.
-                            sDescAux2 = tx.ToString("F3") + " " + sUnidad + " x" + pr.ToString("F2")
+                            sDescAux2 = qty.ToString("F3") + " " + sUnidad + " x" + pr.ToString("F2")
                             sDescAux2 = sDescAux2.PadRight(20)
                             sPrecio2 = sTotalItem.ToString.PadLeft(12, "0")
                             NewMessage()
@@ -127,7 +127,7 @@ Partial Public Class FenvalixComClass
                             AddMessageField(sPrecio2, 12)
                             AddMessageField(Left(sImpuesto, 1), 1)
                         Else
-                            sDescAux2 = tx.ToString("F3") + " " + sUnidad + " x" + pr.ToString("F2")
+                            sDescAux2 = qty.ToString("F3") + " " + sUnidad + " x" + pr.ToString("F2")
 
                             sDescAux2 = sDescAux2.PadRight(20)
                             sPrecio2 = sTotalItem.ToString.PadLeft(10, "0")
